@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ' Runs under Xvfb: reading Handle creates the native window that the note and shield go to.
 Public Class CommandLinkTests
 
