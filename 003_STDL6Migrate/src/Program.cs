@@ -60,6 +60,14 @@ namespace STDL6Migrate
 
 			string sMigrated = iIniFile.IniReadValue("STDL7", "MigratedToSTDL7");
 
+			// The flag is written to the documents copy, so that copy is asked too.
+			string sNewIniFile = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Swift To-Do List\\settings.ini");
+
+			if (sMigrated != "true")
+			{
+				sMigrated = new IniFile(sNewIniFile).IniReadValue("STDL7", "MigratedToSTDL7");
+			}
+
 			// already migrated?
 
 			if (sMigrated == "true")
@@ -113,12 +121,11 @@ namespace STDL6Migrate
 
 			// now write out the new ini file
 
-			string sNewIniFile = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Swift To-Do List\\settings.ini");
-
 			try
 			{
 				// Overwrites any settings.ini already in the documents folder. From here on, all
 				// writes go to the copy, and the source ini is only read.
+				System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sNewIniFile));
 				System.IO.File.Copy(sIniFile, sNewIniFile, true);
 			}
 			catch
@@ -152,7 +159,7 @@ namespace STDL6Migrate
 			}
 
 			// Written last, so a run that fails before this point is redone next time. The check
-			// at the top reads the flag from the ini it found, not from the documents copy.
+			// at the top reads the flag from the ini it found and from this copy.
 			iIniFile.IniWriteValue("STDL7", "MigratedToSTDL7", "true");
 
 			return 0;

@@ -61,6 +61,23 @@ namespace Programs.Tests
             Assert.Equal(Documents(imported + "recent.stdl"), settings.IniReadValue("Recent", "RecentProject1"));
             Assert.Equal("true", settings.IniReadValue("STDL7", "MigratedToSTDL7"));
             Assert.Equal(source, File.ReadAllText(ini));
+
+            // A second run finds the flag in the documents copy and leaves everything as it is.
+            settings.IniWriteValue("General", "Changed", "1");
+            Assert.Equal(255, Migrate());
+            Assert.Equal("1", settings.IniReadValue("General", "Changed"));
+            Assert.False(File.Exists(Documents("default (1).stdl")));
+        }
+
+        [Fact]
+        public void Migrate_makes_the_documents_folder_when_no_database_was_copied()
+        {
+            WriteSettings("[General]\nDefaultDB=\n");
+            Directory.Delete(home);
+
+            Assert.Equal(0, Migrate());
+
+            Assert.Equal("true", new IniFile(Documents("settings.ini")).IniReadValue("STDL7", "MigratedToSTDL7"));
         }
 
         // Main's -1 reaches the parent process as exit code 255.
