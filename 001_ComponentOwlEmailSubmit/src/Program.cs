@@ -97,12 +97,17 @@ namespace ComponentOwl.EmailSubmit
                 oWebRequest.ContentLength = bytes.Length;
 
                 // Get a reference to the Request stream and write the bytes to it
-                Stream PostData = oWebRequest.GetRequestStream();
-                PostData.Write(bytes, 0, bytes.Length);
+                using (Stream PostData = oWebRequest.GetRequestStream())
+                {
+                    PostData.Write(bytes, 0, bytes.Length);
 
-                //And close the stream.
-                PostData.Close();
+                    //And close the stream.
+                    PostData.Close();
+                }
 
+                // A refusal or a server error throws a WebException here, so the POST is tried
+                // again.
+                oWebRequest.GetResponse().Close();
 
                 return true;
             }

@@ -4,7 +4,9 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace Programs.Tests
@@ -29,26 +31,59 @@ namespace Programs.Tests
             return ChildProcess.Run(typeof(ComponentOwl.EmailSubmit.Program).Assembly.Location, Path.GetTempPath(), environment, args);
         }
 
-        private string ReceivedRequest()
+        // Takes the next request that reaches the proxy, within 30 seconds, and answers it with status.
+        private string ReceivedRequest(string status)
         {
-            using (TcpClient client = proxy.AcceptTcpClient())
-            using (var reader = new StreamReader(client.GetStream()))
+            Task<TcpClient> accept = proxy.AcceptTcpClientAsync();
+            Assert.True(accept.Wait(30000), "no request arrived");
+            using (TcpClient client = accept.Result)
+            using (var reader = new StreamReader(client.GetStream(), Encoding.ASCII))
             {
-                return reader.ReadToEnd();
+                string request = "", line;
+                int length = 0;
+                while ((line = reader.ReadLine()) != "")
+                {
+                    request += line + "\r\n";
+                    if (line.StartsWith("Content-Length: "))
+                    {
+                        length = int.Parse(line.Substring(16));
+                    }
+                }
+                var body = new char[length];
+                for (int read = 0; read < length; read += reader.Read(body, read, length - read))
+                {
+                }
+                byte[] answer = Encoding.ASCII.GetBytes("HTTP/1.1 " + status + "\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
+                client.GetStream().Write(answer, 0, answer.Length);
+                return request + "\r\n" + new string(body);
             }
         }
 
         [Fact]
-        public void Subscribe_posts_the_signup_through_the_proxy()
+        public async Task Subscribe_posts_the_signup_through_the_proxy()
         {
             proxy.Start();
+            Task<int> exit = Task.Run(() => Run(null, "Ann", "ann+x@example.com", "y"));
 
-            Assert.Equal(0, Run(null, "Ann", "ann+x@example.com", "y"));
-
-            string request = ReceivedRequest();
+            string request = ReceivedRequest("200 OK");
             Assert.StartsWith("POST http://x.todo-signup.example/activate/swift-to-do-list-lite HTTP/1.1\r\n", request);
             Assert.EndsWith("\r\n\r\nemailaddress=ann%2Bx%40example.com&firstname=Ann&fullcourse=true", request);
+            Assert.Equal(0, await exit);
             Assert.False(proxy.Pending());
+        }
+
+        // The try after a refusal goes around the proxy and fails; the one after that comes back.
+        [Fact]
+        public async Task A_refused_signup_is_posted_again()
+        {
+            proxy.Start();
+            Task<int> exit = Task.Run(() => Run(null, "Ann", "ann@example.com", "n"));
+
+            ReceivedRequest("500 Internal Server Error");
+            string again = ReceivedRequest("200 OK");
+            Assert.StartsWith("POST http://x.todo-signup.example/", again);
+            Assert.EndsWith("\r\n\r\nemailaddress=ann%40example.com&firstname=Ann&fullcourse=false", again);
+            Assert.Equal(0, await exit);
         }
 
         [Fact]
