@@ -61,9 +61,9 @@ Partial Friend Class TrackedLookup(Of T0, T1)
 
     Public Overrides Function ContainsKey(ByVal key As T0) As Boolean
         Dim queue As KeyEnumerator = _Tracker.SelectQueue()
-        ' The key part found by SelectQueue is asked directly. ContainsItem reads the whole
-        ' source.
-        If queue IsNot Nothing Then
+        ' A countable key part found by SelectQueue is asked directly. ContainsItem reads the
+        ' whole source.
+        If queue IsNot Nothing AndAlso queue.IsCountable Then
             Return queue.ContainsItem(key)
         End If
         Return GetCachedEnumerable(Of T0)(PartKey.KeyKey).Contains(key)
@@ -867,8 +867,8 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             Dim result As Boolean
             If obj IsNot Nothing AndAlso TypeOf obj Is PartKey Then
                 Dim other As PartKey = DirectCast(obj, PartKey)
-                ' Two all-keys PartKeys are always equal. Otherwise the tags are compared.
-                result = (IsAll AndAlso other.IsAll) OrElse Object.Equals(Tag, other.Tag)
+                ' Two all-keys PartKeys are always equal. Two tagged ones compare their tags.
+                result = (IsAll = other.IsAll) AndAlso (IsAll OrElse Object.Equals(Tag, other.Tag))
             Else
                 result = MyBase.Equals(obj)
             End If

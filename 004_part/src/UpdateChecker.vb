@@ -104,7 +104,7 @@ Friend Class UpdateChecker
                 Me.ProcessUpdateInfo(result.Result, manual, owner)
                 Exit Sub
             End If
-            TaskHelper.ObserveExceptions(Task.Factory.StartNew(Of UpdateInfo)(AddressOf GetAvailableUpdate, TaskCreationOptions.LongRunning).ContinueWith(Sub(t As Task(Of UpdateInfo)) Me.ProcessUpdateInfo(t.Result, manual, owner), scheduler))
+            TaskHelper.ObserveExceptions(Task.Factory.StartNew(Of UpdateInfo)(AddressOf GetAvailableUpdate, TaskCreationOptions.LongRunning).ContinueWith(Sub(t As Task(Of UpdateInfo)) Me.ProcessUpdateInfo(If(t.IsFaulted, Nothing, t.Result), manual, owner), scheduler))
             Exit Sub
         End If
         _log.Trace(ResourceCache.GetString(25608))
@@ -212,17 +212,18 @@ Friend Class UpdateChecker
         Dim fromUi As Boolean = (scheduler IsNot Nothing)
         Dim url As String = ResourceCache.GetString(26447)
         url &= ResourceCache.GetString(26423) & FeatureManager.FeatureManager.GetProductVersion()
-        url &= ResourceCache.GetString(26429) & FeatureManager.FeatureManager.GetRegisteredEmail()
+        url &= ResourceCache.GetString(26429) & Net.WebUtility.UrlEncode(FeatureManager.FeatureManager.GetRegisteredEmail())
         url &= ResourceCache.GetString(26379) & CStr(AppContext.Machine.SystemId)
         url &= ResourceCache.GetString(26387) & If(fromUi, ResourceCache.GetString(28493), ResourceCache.GetString(28495))
         Using proxy As New ProxySelector(Not fromUi, owner)
             Do
                 Try
-                    Dim client As New Net.WebClient()
-                    client.Proxy = proxy.GetProxy(New Uri(url))
-                    Dim response As String = client.DownloadString(url)
-                    Dim info As UpdateInfo = ParseUpdateInfo(response)
-                    Return info
+                    Using client As New Net.WebClient()
+                        client.Proxy = proxy.GetProxy(New Uri(url))
+                        Dim response As String = client.DownloadString(url)
+                        Dim info As UpdateInfo = ParseUpdateInfo(response)
+                        Return info
+                    End Using
                 Catch ex As Net.WebException
                     If scheduler IsNot Nothing Then
                         Dim factory As New TaskFactory(scheduler)
