@@ -123,7 +123,7 @@ namespace STDL6Migrate
 
 			try
 			{
-				// Overwrites any settings.ini already in the documents folder. From here on, all
+				// Overwrites an unmarked settings.ini already in the documents folder. From here on, all
 				// writes go to the copy, and the source ini is only read.
 				System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sNewIniFile));
 				System.IO.File.Copy(sIniFile, sNewIniFile, true);
