@@ -13,14 +13,11 @@ Friend Class CommandLink
 
 #Region " Win32 stuff "
 
-    ''' <summary>
-    ''' Equals BCM_FIRST + 12 (&amp;H160C), kept in decimal.
-    ''' </summary>
-    Private Const BCM_SETSHIELD As Integer = 5644
     Private Const BCM_FIRST As UInteger = &H1600
     Private Const BCM_SETNOTE As UInteger = BCM_FIRST + 9
     Private Const BCM_GETNOTE As UInteger = BCM_FIRST + 10
     Private Const BCM_GETNOTELENGTH As UInteger = BCM_FIRST + 11
+    Private Const BCM_SETSHIELD As UInteger = BCM_FIRST + 12
     Private Const BS_COMMANDLINK As Integer = &HE
 
     ''' <summary>
@@ -115,14 +112,13 @@ Friend Class CommandLink
     ''' </summary>
     ''' <returns>The note text, or <see cref="String.Empty" /> if the control has no note text.</returns>
     Private Function GetNoteText() As String
-        Dim length = Integer.MaxValue
+        Dim length As Integer
         Dim utf16str As StringBuilder
         Dim btn = New HandleRef(Me, MyBase.Handle)
 
         ' Adds one for the terminating null; a 4-character note needs a 5-character buffer.
         length = SendMessage(btn, BCM_GETNOTELENGTH, IntPtr.Zero, IntPtr.Zero) + 1
         utf16str = New StringBuilder(length)
-        btn = New HandleRef(Me, MyBase.Handle)
         ' The size is passed in characters, matching the StringBuilder capacity.
         SendMessage(btn, BCM_GETNOTE, length, utf16str)
 
