@@ -11,15 +11,15 @@ namespace LiteImporter
         {
             // Locate mode: args[0] is "@" followed by the temp file path. An empty args[0] throws
             // IndexOutOfRangeException here, since args[0][0] is read before anything else.
-            if (args.Length == 1 && args[0][0] == Convert.ToChar ("@"))
+            if (args.Length == 1 && args[0][0] == '@')
             {
                 // Get the temporary file name.
                 string tempFileFullPath = args[0].Substring (1, args[0].Length - 1);
 
 				// Determine the location of the Database data directory. Start by
 				// looking in the Lite data directory (where the application is running).
-				string folderFound = Path.GetDirectoryName (Assembly.GetExecutingAssembly().GetModules()[0].FullyQualifiedName);
-				string folderPathname = folderFound;
+				string applicationFolder = Path.GetDirectoryName (Assembly.GetExecutingAssembly().GetModules()[0].FullyQualifiedName);
+				string folderPathname = applicationFolder;
 				bool isFound = true;
 				// The application folder is tested for databasetree.txt, while the Database
 				// subfolders are tested for tree.txt. The two marker names must stay paired with
@@ -27,7 +27,7 @@ namespace LiteImporter
 				if (!File.Exists (Path.Combine (folderPathname, "databasetree.txt")))
 				{
 					// Not there. Try the conventional Database subdirectory.
-					folderPathname = Path.Combine (folderFound, "Database");
+					folderPathname = Path.Combine (applicationFolder, "Database");
 					if (!File.Exists (Path.Combine (folderPathname, "tree.txt")))
 					{
 						// Not there. Try the Database folder in the system's Program
@@ -86,10 +86,10 @@ namespace LiteImporter
             }
             // Copy mode: args[0] is "#" followed by the destination folder and args[1] is the data
             // folder. As in locate mode, an empty args[0] throws before the prefix test.
-            if (args.Length == 2 && args[0][0] == Convert.ToChar ("#"))
+            if (args.Length == 2 && args[0][0] == '#')
             {
-                // Get the temporary file name and path.
-                string tempFileFullPath = args[0].Substring (1, args[0].Length - 1);
+                // Get the temporary folder path.
+                string tempFolderPath = args[0].Substring (1, args[0].Length - 1);
 
                 // Get the Database data directory path.
                 string folderPathname = args[1];
@@ -106,7 +106,7 @@ namespace LiteImporter
                     // and existing copies in the destination are overwritten.
                     foreach (string pathname in pathnames)
                     {
-                        string new_pathname = Path.Combine (tempFileFullPath, Path.GetFileName (pathname));
+                        string new_pathname = Path.Combine (tempFolderPath, Path.GetFileName (pathname));
                         if (File.Exists (pathname))
                         {
                             File.Copy (pathname, new_pathname, true);
@@ -116,7 +116,7 @@ namespace LiteImporter
                     string[] files = Directory.GetFiles (folderPathname, "list???");
                     foreach (string pathname in files)
                     {
-                        string new_pathname = Path.Combine (tempFileFullPath, Path.GetFileName (pathname));
+                        string new_pathname = Path.Combine (tempFolderPath, Path.GetFileName (pathname));
                         if (File.Exists (pathname))
                         {
                             File.Copy (pathname, new_pathname, true);
@@ -126,7 +126,7 @@ namespace LiteImporter
                     files = Directory.GetFiles (folderPathname, "databaselist???");
                     foreach (string pathname in files)
                     {
-                        string new_pathname = Path.Combine (tempFileFullPath, Path.GetFileName (pathname));
+                        string new_pathname = Path.Combine (tempFolderPath, Path.GetFileName (pathname));
                         if (File.Exists (pathname))
                         {
                             File.Copy (pathname, new_pathname, true);
