@@ -22,7 +22,7 @@ namespace ComponentOwl.EmailSubmit
         {
             // A wrong argument count exits silently with 0, and so does every other path, so the
             // caller cannot tell success from failure.
-            if ((args.Length != 3))
+            if (args.Length != 3)
             {
                 return 0;
             }
