@@ -1,5 +1,5 @@
 ''' <summary>
-''' Yields only the values for which e and f compare equal.
+''' Yields only the values for which FirstCurrent and SecondCurrent compare equal.
 ''' </summary>
 Friend Class BackwardSeek(Of T)
     Inherits SeekableSequence(Of T)
@@ -13,9 +13,9 @@ Friend Class BackwardSeek(Of T)
 
         Public Overrides ReadOnly Property Current() As T
             Get
-                ' Current needs both phases to be c, the same condition MoveNext returns.
-                If Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c Then
-                    Return Me.e
+                ' Current needs both phases to be Current, the same condition MoveNext returns.
+                If Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current Then
+                    Return Me.FirstCurrent
                 Else
                     Throw New InvalidOperationException()
                 End If
@@ -23,37 +23,39 @@ Friend Class BackwardSeek(Of T)
         End Property
 
         Public Overrides Function MoveNext() As Boolean
-            ' Once only one phase is c, later calls neither call b nor c and keep returning False.
-            If (Me.afna = EnumeratorPhase.b AndAlso Me.d = EnumeratorPhase.b) OrElse (Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c) Then
-                Me.b()
-                Me.c()
+            ' Once only one phase is Current, later calls neither call MoveFirst nor MoveSecond and
+            ' keep returning False.
+            If (Me.FirstPhase = EnumeratorPhase.Ready AndAlso Me.SecondPhase = EnumeratorPhase.Ready) OrElse (Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current) Then
+                Me.MoveFirst()
+                Me.MoveSecond()
                 Dim comparison As Integer?
-                If Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c Then
-                    comparison = Me.g.Compare(Me.e, Me.f)
+                If Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current Then
+                    comparison = Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent)
                 Else
                     comparison = Nothing
                 End If
-                ' Loops until e and f compare equal. A negative result calls b and a positive one
-                ' calls c. A Nothing comparison makes <> 0 Nothing, which ends the loop.
+                ' Loops until FirstCurrent and SecondCurrent compare equal. A negative result calls
+                ' MoveFirst and a positive one calls MoveSecond. A Nothing comparison makes <> 0
+                ' Nothing, which ends the loop.
                 Do While comparison <> 0
                     If comparison < 0 Then
-                        Me.b()
-                        If Me.afna = EnumeratorPhase.c Then
-                            comparison = Me.g.Compare(Me.e, Me.f)
+                        Me.MoveFirst()
+                        If Me.FirstPhase = EnumeratorPhase.Current Then
+                            comparison = Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent)
                         Else
                             comparison = Nothing
                         End If
                     Else
-                        Me.c()
-                        If Me.d = EnumeratorPhase.c Then
-                            comparison = Me.g.Compare(Me.e, Me.f)
+                        Me.MoveSecond()
+                        If Me.SecondPhase = EnumeratorPhase.Current Then
+                            comparison = Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent)
                         Else
                             comparison = Nothing
                         End If
                     End If
                 Loop
             End If
-            Return Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c
+            Return Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current
         End Function
     End Class
 End Class

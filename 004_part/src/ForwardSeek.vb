@@ -1,6 +1,6 @@
 ''' <summary>
-''' Yields the values read into e that have no equal value in f; equal pairs are skipped on both
-''' sides.
+''' Yields the values read into FirstCurrent that have no equal value in SecondCurrent; equal
+''' pairs are skipped on both sides.
 ''' </summary>
 Friend Class ForwardSeek(Of T)
     Inherits SeekableSequence(Of T)
@@ -14,8 +14,8 @@ Friend Class ForwardSeek(Of T)
 
         Public Overrides ReadOnly Property Current() As T
             Get
-                If Me.afna = EnumeratorPhase.c Then
-                    Return Me.e
+                If Me.FirstPhase = EnumeratorPhase.Current Then
+                    Return Me.FirstCurrent
                 Else
                     Throw New InvalidOperationException()
                 End If
@@ -23,44 +23,44 @@ Friend Class ForwardSeek(Of T)
         End Property
 
         Public Overrides Function MoveNext() As Boolean
-            ' Only the very first call, with both phases still b, calls c before b. Every later
-            ' call starts with b alone.
-            If Me.afna = EnumeratorPhase.b AndAlso Me.d = EnumeratorPhase.b Then
-                Me.c()
+            ' Only the very first call, with both phases still Ready, calls MoveSecond before
+            ' MoveFirst. Every later call starts with MoveFirst alone.
+            If Me.FirstPhase = EnumeratorPhase.Ready AndAlso Me.SecondPhase = EnumeratorPhase.Ready Then
+                Me.MoveSecond()
             End If
-            Me.b()
+            Me.MoveFirst()
             Dim comparison As Integer?
-            If Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c Then
-                comparison = Me.g.Compare(Me.e, Me.f)
+            If Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current Then
+                comparison = Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent)
             Else
                 comparison = Nothing
             End If
             ' A Nothing comparison makes the lifted >= and > tests Nothing, which Do While treats
-            ' as False. So the loops stop once either phase leaves c.
+            ' as False. So the loops stop once either phase leaves Current.
             Do While comparison >= 0
                 Do While comparison > 0
-                    Me.c()
-                    If Me.d = EnumeratorPhase.c Then
-                        comparison = Me.g.Compare(Me.e, Me.f)
+                    Me.MoveSecond()
+                    If Me.SecondPhase = EnumeratorPhase.Current Then
+                        comparison = Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent)
                     Else
                         comparison = Nothing
                     End If
                 Loop
-                ' An equal pair calls both b and c and compares again, so a value matching f is
-                ' never returned.
+                ' An equal pair calls both MoveFirst and MoveSecond and compares again, so a value
+                ' matching SecondCurrent is never returned.
                 If comparison = 0 Then
-                    Me.b()
-                    Me.c()
-                    If Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c Then
-                        comparison = Me.g.Compare(Me.e, Me.f)
+                    Me.MoveFirst()
+                    Me.MoveSecond()
+                    If Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current Then
+                        comparison = Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent)
                     Else
                         comparison = Nothing
                     End If
                 End If
             Loop
-            ' Only afna decides the result. Once d leaves phase c, the remaining e values are
-            ' returned without comparison.
-            Return Me.afna = EnumeratorPhase.c
+            ' Only FirstPhase decides the result. Once SecondPhase leaves Current, the remaining
+            ' FirstCurrent values are returned without comparison.
+            Return Me.FirstPhase = EnumeratorPhase.Current
         End Function
     End Class
 End Class

@@ -9,8 +9,8 @@ Friend Class RangeSeek(Of T)
         Inherits SeekableSequence(Of T).SeekableEnumeratorBase
 
         ''' <summary>
-        ''' Nothing while at most one phase is c. Current then returns whichever of e and f is in
-        ''' phase c.
+        ''' Nothing while at most one phase is Current. Current then returns whichever of
+        ''' FirstCurrent and SecondCurrent is in phase Current.
         ''' </summary>
         Private firstIsSmaller As Boolean?
 
@@ -23,14 +23,14 @@ Friend Class RangeSeek(Of T)
             Get
                 If firstIsSmaller.HasValue Then
                     If firstIsSmaller.Value Then
-                        Return Me.e
+                        Return Me.FirstCurrent
                     Else
-                        Return Me.f
+                        Return Me.SecondCurrent
                     End If
-                ElseIf Me.afna = EnumeratorPhase.c Then
-                    Return Me.e
-                ElseIf Me.d = EnumeratorPhase.c Then
-                    Return Me.f
+                ElseIf Me.FirstPhase = EnumeratorPhase.Current Then
+                    Return Me.FirstCurrent
+                ElseIf Me.SecondPhase = EnumeratorPhase.Current Then
+                    Return Me.SecondCurrent
                 Else
                     Throw New InvalidOperationException()
                 End If
@@ -38,36 +38,36 @@ Friend Class RangeSeek(Of T)
         End Property
 
         Public Overrides Function MoveNext() As Boolean
-            If Me.afna = EnumeratorPhase.b AndAlso Me.d = EnumeratorPhase.b Then
-                Me.b()
-                Me.c()
-                If Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c Then
-                    ' A tie sets False, so Current returns f for an equal pair.
-                    firstIsSmaller = (Me.g.Compare(Me.e, Me.f) < 0)
+            If Me.FirstPhase = EnumeratorPhase.Ready AndAlso Me.SecondPhase = EnumeratorPhase.Ready Then
+                Me.MoveFirst()
+                Me.MoveSecond()
+                If Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current Then
+                    ' A tie sets False, so Current returns SecondCurrent for an equal pair.
+                    firstIsSmaller = (Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent) < 0)
                 End If
             Else
                 firstIsSmaller = Nothing
-                If Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c Then
-                    Dim comparison As Integer = Me.g.Compare(Me.e, Me.f)
-                    ' Comparison 0 calls both b and c, so the equal pair just returned is consumed
-                    ' on both sides together.
+                If Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current Then
+                    Dim comparison As Integer = Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent)
+                    ' Comparison 0 calls both MoveFirst and MoveSecond, so the equal pair just
+                    ' returned is consumed on both sides together.
                     If comparison <= 0 Then
-                        Me.b()
+                        Me.MoveFirst()
                     End If
                     If comparison >= 0 Then
-                        Me.c()
+                        Me.MoveSecond()
                     End If
-                    If Me.afna = EnumeratorPhase.c AndAlso Me.d = EnumeratorPhase.c Then
-                        firstIsSmaller = (Me.g.Compare(Me.e, Me.f) < 0)
+                    If Me.FirstPhase = EnumeratorPhase.Current AndAlso Me.SecondPhase = EnumeratorPhase.Current Then
+                        firstIsSmaller = (Me.Comparer.Compare(Me.FirstCurrent, Me.SecondCurrent) < 0)
                     End If
-                ElseIf Me.afna = EnumeratorPhase.c Then
-                    Me.b()
-                ElseIf Me.d = EnumeratorPhase.c Then
-                    Me.c()
+                ElseIf Me.FirstPhase = EnumeratorPhase.Current Then
+                    Me.MoveFirst()
+                ElseIf Me.SecondPhase = EnumeratorPhase.Current Then
+                    Me.MoveSecond()
                 End If
             End If
-            ' Enumeration ends only after both phases have left c.
-            Return Me.afna = EnumeratorPhase.c OrElse Me.d = EnumeratorPhase.c
+            ' Enumeration ends only after both phases have left Current.
+            Return Me.FirstPhase = EnumeratorPhase.Current OrElse Me.SecondPhase = EnumeratorPhase.Current
         End Function
     End Class
 End Class
