@@ -1,13 +1,13 @@
-Partial Friend Class TrackedLookup(Of T0, T1)
-    Inherits LookupBase2(Of T0, T1, IEnumerable(Of T1))
+Partial Friend Class TrackedLookup(Of TKey, TValue)
+    Inherits LookupBase2(Of TKey, TValue, IEnumerable(Of TValue))
 
     Private ReadOnly _Enumerables As New Dictionary(Of PartKey, IEnumerable)()
-    Private ReadOnly _Source As IEnumerable(Of T1)
+    Private ReadOnly _Source As IEnumerable(Of TValue)
     Private ReadOnly _Tracker As SourceTracker
-    Private ReadOnly _KeyConverter As Func(Of T1, Integer, T0)
-    Private ReadOnly _TagFilter As Func(Of T0, Boolean)
+    Private ReadOnly _KeyConverter As Func(Of TValue, Integer, TKey)
+    Private ReadOnly _TagFilter As Func(Of TKey, Boolean)
 
-    Public Sub New(ByVal source As IEnumerable(Of T1), ByVal keyConverter As Func(Of T1, Integer, T0), Optional ByVal tagFilter As Func(Of T0, Boolean) = Nothing, Optional ByVal maxPrefetch As Integer = 0)
+    Public Sub New(ByVal source As IEnumerable(Of TValue), ByVal keyConverter As Func(Of TValue, Integer, TKey), Optional ByVal tagFilter As Func(Of TKey, Boolean) = Nothing, Optional ByVal maxPrefetch As Integer = 0)
         If source Is Nothing Then Throw New ArgumentNullException("source")
         If keyConverter Is Nothing Then Throw New ArgumentNullException("keyConverter")
         ' 0 keeps key parts in queue mode, where keys are consumed and Count is not available. A
@@ -26,7 +26,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
         _KeyConverter = keyConverter
     End Sub
 
-    Public Overrides ReadOnly Property Source() As IEnumerable(Of T1)
+    Public Overrides ReadOnly Property Source() As IEnumerable(Of TValue)
         Get
             Return _Source
         End Get
@@ -40,7 +40,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             If key.IsAll OrElse _TagFilter(key.Tag) Then
                 result = New PartEnumerable(Of TItem)(_Tracker, key)
             Else
-                result = New T1(-1) {}
+                result = New TValue(-1) {}
             End If
             _Enumerables(key) = result
         End If
@@ -55,33 +55,33 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             If queue IsNot Nothing AndAlso queue.IsCountable Then
                 Return queue.Count
             End If
-            Return GetCachedEnumerable(Of T0)(PartKey.KeyKey).Count()
+            Return GetCachedEnumerable(Of TKey)(PartKey.KeyKey).Count()
         End Get
     End Property
 
-    Public Overrides Function ContainsKey(ByVal key As T0) As Boolean
+    Public Overrides Function ContainsKey(ByVal key As TKey) As Boolean
         Dim queue As KeyEnumerator = _Tracker.SelectQueue()
         ' A countable key part found by SelectQueue is asked directly. ContainsItem reads the
         ' whole source.
         If queue IsNot Nothing AndAlso queue.IsCountable Then
             Return queue.ContainsItem(key)
         End If
-        Return GetCachedEnumerable(Of T0)(PartKey.KeyKey).Contains(key)
+        Return GetCachedEnumerable(Of TKey)(PartKey.KeyKey).Contains(key)
     End Function
 
-    Default Protected Overrides ReadOnly Property RoItem(ByVal key As T0) As IEnumerable(Of T1)
+    Default Protected Overrides ReadOnly Property RoItem(ByVal key As TKey) As IEnumerable(Of TValue)
         Get
-            Return GetCachedEnumerable(Of T1)(New PartKey(key))
+            Return GetCachedEnumerable(Of TValue)(New PartKey(key))
         End Get
     End Property
 
-    Public Overrides ReadOnly Property Keys() As ICollection(Of T0)
+    Public Overrides ReadOnly Property Keys() As ICollection(Of TKey)
         Get
-            Return New LazyKeyCollection(Of T0)(GetCachedEnumerable(Of T0)(PartKey.KeyKey), AddressOf ContainsKey, Function() Count)
+            Return New LazyKeyCollection(Of TKey)(GetCachedEnumerable(Of TKey)(PartKey.KeyKey), AddressOf ContainsKey, Function() Count)
         End Get
     End Property
 
-    Public Overrides Function TryGetValue(ByVal key As T0, ByRef value As IEnumerable(Of T1)) As Boolean
+    Public Overrides Function TryGetValue(ByVal key As TKey, ByRef value As IEnumerable(Of TValue)) As Boolean
         ' ContainsKey may read the whole source before the value is fetched.
         Dim result As Boolean = ContainsKey(key)
         If result Then
@@ -112,14 +112,14 @@ Partial Friend Class TrackedLookup(Of T0, T1)
     End Class
 
     Protected Class KeyEnumerator
-        Inherits PartEnumeratorBase(Of T0)
+        Inherits PartEnumeratorBase(Of TKey)
 
         Private ReadOnly _UsesList As Boolean
-        Private ReadOnly _Keys As List(Of T0)
-        Private ReadOnly _Queue As Queue(Of T0)
+        Private ReadOnly _Keys As List(Of TKey)
+        Private ReadOnly _Queue As Queue(Of TKey)
         Private _Index As Integer
         Friend ReadOnly IsCountable As Boolean
-        Private _LastKey As T0
+        Private _LastKey As TKey
         Private _HasLastKey As Boolean
 
         Public Sub New(ByVal source As SourceCursor, ByVal key As PartKey, ByVal tracker As SourceTracker)
@@ -133,9 +133,9 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             ' mode.
             _UsesList = 0 < tracker.MaxPrefetch
             If _UsesList Then
-                _Keys = New List(Of T0)()
+                _Keys = New List(Of TKey)()
             Else
-                _Queue = New Queue(Of T0)()
+                _Queue = New Queue(Of TKey)()
             End If
             IsCountable = _UsesList
         End Sub
@@ -154,7 +154,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             End Get
         End Property
 
-        Public Function ContainsItem(ByVal key As T0) As Boolean
+        Public Function ContainsItem(ByVal key As TKey) As Boolean
             ThrowIfDisposed()
             If Not IsCountable Then
                 Throw New InvalidOperationException()
@@ -163,7 +163,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             Return _Keys.Contains(key)
         End Function
 
-        Protected Overrides Function MatchesKey(ByVal key As T0) As Boolean
+        Protected Overrides Function MatchesKey(ByVal key As TKey) As Boolean
             ' This is true only right after Enqueue and before the next Dequeue or ClearBuffer. So
             ' the MoveNextUntil call in MoveNext stops as soon as the cursor step has queued a new
             ' key.
@@ -180,7 +180,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             _Queue.Clear()
         End Sub
 
-        Protected Overrides Function Dequeue() As T0
+        Protected Overrides Function Dequeue() As TKey
             _HasLastKey = False
             If _UsesList Then
                 If _Index >= _Keys.Count Then
@@ -193,7 +193,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             End If
         End Function
 
-        Public Overrides Sub Enqueue(ByVal item As T0)
+        Public Overrides Sub Enqueue(ByVal item As TKey)
             _HasLastKey = True
             _LastKey = item
             If _UsesList Then
@@ -203,7 +203,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             _Queue.Enqueue(item)
         End Sub
 
-        Protected Overrides Function Peek() As T0
+        Protected Overrides Function Peek() As TKey
             If _UsesList Then
                 If _Index >= _Keys.Count Then
                     Throw New InvalidOperationException()
@@ -226,19 +226,19 @@ Partial Friend Class TrackedLookup(Of T0, T1)
     End Class
 
     Protected Class ValueEnumerator
-        Inherits PartEnumeratorBase(Of T1)
+        Inherits PartEnumeratorBase(Of TValue)
 
-        Private ReadOnly _Queue As Queue(Of T1)
+        Private ReadOnly _Queue As Queue(Of TValue)
 
         Public Sub New(ByVal source As SourceCursor, ByVal key As PartKey, ByVal tracker As SourceTracker)
             MyBase.New(source, key, tracker)
-            _Queue = New Queue(Of T1)()
+            _Queue = New Queue(Of TValue)()
             ' Value parts are only for tagged keys; the all-keys PartKey is rejected.
             If Not key.IsAll Then Return
             Throw New ArgumentException("Only a KeyKey tag wrap is supported.")
         End Sub
 
-        Public Overrides Sub Enqueue(ByVal item As T1)
+        Public Overrides Sub Enqueue(ByVal item As TValue)
             ThrowIfDisposed()
             _Queue.Enqueue(item)
         End Sub
@@ -247,11 +247,11 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             _Queue.Clear()
         End Sub
 
-        Protected Overrides Function Dequeue() As T1
+        Protected Overrides Function Dequeue() As TValue
             Return _Queue.Dequeue()
         End Function
 
-        Protected Overrides Function Peek() As T1
+        Protected Overrides Function Peek() As TValue
             Return _Queue.Peek()
         End Function
 
@@ -354,7 +354,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
         Protected MustOverride Function Peek() As TItem
         Protected Friend MustOverride ReadOnly Property QueueCount() As Integer
 
-        Protected Overridable Function MatchesKey(ByVal key As T0) As Boolean
+        Protected Overridable Function MatchesKey(ByVal key As TKey) As Boolean
             Return Object.Equals(_Key.Tag, key)
         End Function
 
@@ -522,15 +522,15 @@ Partial Friend Class TrackedLookup(Of T0, T1)
         Private ReadOnly _SourceKeys As New Dictionary(Of SourceCursor, HashSet(Of PartKey))()
         Private ReadOnly _Sources As New List(Of SourceCursor)()
         Private ReadOnly _KeyChains As New Dictionary(Of PartKey, KeyedSourceList)()
-        Private ReadOnly _Source As IEnumerable(Of T1)
-        Private ReadOnly _KeyConverter As Func(Of T1, Integer, T0)
-        Private ReadOnly _TagFilter As Func(Of T0, Boolean)
+        Private ReadOnly _Source As IEnumerable(Of TValue)
+        Private ReadOnly _KeyConverter As Func(Of TValue, Integer, TKey)
+        Private ReadOnly _TagFilter As Func(Of TKey, Boolean)
         Friend ReadOnly MaxPrefetch As Integer
         Private ReadOnly _ReversedSources As IList(Of SourceCursor)
         Private _ActiveSources As IEnumerable(Of SourceCursor)
         Private _ReversedActiveSources As IEnumerable(Of SourceCursor)
 
-        Public Sub New(ByVal source As IEnumerable(Of T1), ByVal keyConverter As Func(Of T1, Integer, T0), ByVal tagFilter As Func(Of T0, Boolean), ByVal maxPrefetch As Integer)
+        Public Sub New(ByVal source As IEnumerable(Of TValue), ByVal keyConverter As Func(Of TValue, Integer, TKey), ByVal tagFilter As Func(Of TKey, Boolean), ByVal maxPrefetch As Integer)
             _Source = source
             _KeyConverter = keyConverter
             _TagFilter = tagFilter
@@ -667,15 +667,15 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             ' Picks the first live cursor whose key part is absent, clean, or not disposed.
             ' GetPartEnumerator creates the key part on that cursor if it is missing.
             ' FirstOrDefault is lazy, so at most one part is created.
-            Dim keySources As IEnumerable(Of SourceCursor) = _Sources.Where(Function(Se) Not Se.IsDisposed AndAlso (Se(PartKey.KeyKey) OrElse (Se.HasEnumerator(PartKey.KeyKey) AndAlso Not Se.GetPartEnumerator(Of T0)(PartKey.KeyKey).IsDisposed)))
-            Dim queue As KeyEnumerator = DirectCast(keySources.Select(Function(Se) Se.GetPartEnumerator(Of T0)(PartKey.KeyKey)).FirstOrDefault(), KeyEnumerator)
+            Dim keySources As IEnumerable(Of SourceCursor) = _Sources.Where(Function(Se) Not Se.IsDisposed AndAlso (Se(PartKey.KeyKey) OrElse (Se.HasEnumerator(PartKey.KeyKey) AndAlso Not Se.GetPartEnumerator(Of TKey)(PartKey.KeyKey).IsDisposed)))
+            Dim queue As KeyEnumerator = DirectCast(keySources.Select(Function(Se) Se.GetPartEnumerator(Of TKey)(PartKey.KeyKey)).FirstOrDefault(), KeyEnumerator)
             If queue IsNot Nothing Then
                 Return queue
             End If
             ' With prefetch, a list-mode key part is always returned, creating a cursor if needed.
             ' Without prefetch the result is Nothing.
             If 0 < MaxPrefetch Then
-                Return DirectCast(GetOrCreateEnumerator(Of T0)(PartKey.KeyKey), KeyEnumerator)
+                Return DirectCast(GetOrCreateEnumerator(Of TKey)(PartKey.KeyKey), KeyEnumerator)
             End If
             Return Nothing
         End Function
@@ -852,13 +852,13 @@ Partial Friend Class TrackedLookup(Of T0, T1)
 
     Protected Class PartKey
         Public ReadOnly IsAll As Boolean = True
-        Public ReadOnly Tag As T0
+        Public ReadOnly Tag As TKey
         Private Shared _KeyKey As PartKey
 
         Public Sub New()
         End Sub
 
-        Public Sub New(ByVal tag As T0)
+        Public Sub New(ByVal tag As TKey)
             IsAll = False
             Me.Tag = tag
         End Sub
@@ -910,20 +910,20 @@ Partial Friend Class TrackedLookup(Of T0, T1)
     End Class
 
     Protected Class SourceCursor
-        Implements IEnumerator(Of T1)
+        Implements IEnumerator(Of TValue)
 
         Private ReadOnly _Parts As New Dictionary(Of PartKey, IPartEnumerator)()
         Private _Index As Integer = -1
         Private _State As PartState = PartState.None
-        Private ReadOnly _ItemEnumerator As IEnumerator(Of T1)
-        Private ReadOnly _KeyConverter As Func(Of T1, Integer, T0)
-        Private ReadOnly _TagFilter As Func(Of T0, Boolean)
+        Private ReadOnly _ItemEnumerator As IEnumerator(Of TValue)
+        Private ReadOnly _KeyConverter As Func(Of TValue, Integer, TKey)
+        Private ReadOnly _TagFilter As Func(Of TKey, Boolean)
         Private ReadOnly _Tracker As SourceTracker
         Private _ReadyCount As Integer
-        Private _Current As T1
-        Private _CurrentKey As T0
+        Private _Current As TValue
+        Private _CurrentKey As TKey
 
-        Public Sub New(ByVal source As IEnumerable(Of T1), ByVal keyConverter As Func(Of T1, Integer, T0), ByVal tagFilter As Func(Of T0, Boolean), ByVal tracker As SourceTracker)
+        Public Sub New(ByVal source As IEnumerable(Of TValue), ByVal keyConverter As Func(Of TValue, Integer, TKey), ByVal tagFilter As Func(Of TKey, Boolean), ByVal tracker As SourceTracker)
             _ItemEnumerator = source.GetEnumerator()
             _KeyConverter = keyConverter
             _TagFilter = tagFilter
@@ -1030,7 +1030,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             End Get
         End Property
 
-        Public ReadOnly Property HasCleanPartEnumerator(ByVal Tag As T0) As Boolean
+        Public ReadOnly Property HasCleanPartEnumerator(ByVal Tag As TKey) As Boolean
             Get
                 Return Me(New PartKey(Tag))
             End Get
@@ -1049,7 +1049,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             End While
         End Sub
 
-        Public Function MoveNextUntil(ByVal condition As Func(Of T0, Boolean)) As Boolean
+        Public Function MoveNextUntil(ByVal condition As Func(Of TKey, Boolean)) As Boolean
             ThrowIfDisposed()
             Dim result As Boolean
             ' At least one item is read even if the condition already holds.
@@ -1083,7 +1083,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
             End If
         End Sub
 
-        Public ReadOnly Property Current() As T1 Implements IEnumerator(Of T1).Current
+        Public ReadOnly Property Current() As TValue Implements IEnumerator(Of TValue).Current
             Get
                 Return _Current
             End Get
@@ -1104,7 +1104,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
                 ' _Index starts at -1, so the first item is passed index 0 to the key converter.
                 _CurrentKey = _KeyConverter(_Current, _Index)
                 If _TagFilter(_CurrentKey) Then
-                    Dim valueEnumerator As PartEnumeratorBase(Of T1) = GetPartEnumerator(Of T1)(New PartKey(_CurrentKey), keyNeeded)
+                    Dim valueEnumerator As PartEnumeratorBase(Of TValue) = GetPartEnumerator(Of TValue)(New PartKey(_CurrentKey), keyNeeded)
                     ' The key goes to the key part only when this cursor has just created the
                     ' value part, or when that part has not started and holds nothing. Each
                     ' distinct key is therefore listed once per cursor. For example, with items
@@ -1116,7 +1116,7 @@ Partial Friend Class TrackedLookup(Of T0, T1)
                         valueEnumerator.Enqueue(_Current)
                     End If
                     If keyNeeded Then
-                        Dim keyEnumerator As PartEnumeratorBase(Of T0) = GetPartEnumerator(Of T0)(PartKey.KeyKey)
+                        Dim keyEnumerator As PartEnumeratorBase(Of TKey) = GetPartEnumerator(Of TKey)(PartKey.KeyKey)
                         If Not keyEnumerator.IsDisposed Then
                             keyEnumerator.Enqueue(_CurrentKey)
                         End If
