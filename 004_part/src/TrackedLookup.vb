@@ -600,7 +600,7 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
         Protected Sub AttachSource(ByVal source As SourceCursor)
             _Sources.Add(source)
             AddHandler source.StateChanged, AddressOf OnSourceStateChanged
-            AddHandler source.SourceDisposed, AddressOf OnSourceDisposed
+            AddHandler source.PartCreated, AddressOf OnPartCreated
             ' With prefetch, pruning happens when a cursor is added, and the new cursor is spared.
             If 0 < MaxPrefetch Then
                 PruneSources(source)
@@ -621,7 +621,7 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
                 _Sources(index) = _Sources(index + removed)
                 If _Sources(index).IsDisposed Then
                     RemoveHandler _Sources(index).StateChanged, AddressOf OnSourceStateChanged
-                    RemoveHandler _Sources(index).SourceDisposed, AddressOf OnSourceDisposed
+                    RemoveHandler _Sources(index).PartCreated, AddressOf OnPartCreated
                     _SourceKeys.Remove(_Sources(index))
                     removed += 1
                 Else
@@ -642,11 +642,11 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
             ' prefetch, the first MaxPrefetch cursors whose key part is clean or live are kept,
             ' and so are the first MaxPrefetch cursors of each key chain. All other candidates are
             ' disposed.
-            Dim candidates As New HashSet(Of SourceCursor)(ActiveSourceEnumerators.Where(Function(SourceEnumerator) SourceEnumerator.IsDisposePossible AndAlso SourceEnumerator IsNot except))
+            Dim candidates As New HashSet(Of SourceCursor)(ActiveSourceEnumerators.Where(Function(cursor) cursor.IsDisposePossible AndAlso cursor IsNot except))
             If candidates.Count = 0 Then Return
 
             If 0 < MaxPrefetch Then
-                For Each source As SourceCursor In ReversedActiveEnumerators.Where(Function(Se) Se(PartKey.KeyKey) OrElse (Se.HasEnumerator(PartKey.KeyKey) AndAlso Not Se.GetOrCreatePartEnumerator(PartKey.KeyKey).IsDisposed)).Take(MaxPrefetch)
+                For Each source As SourceCursor In ReversedActiveEnumerators.Where(Function(cursor) cursor(PartKey.KeyKey) OrElse (cursor.HasEnumerator(PartKey.KeyKey) AndAlso Not cursor.GetOrCreatePartEnumerator(PartKey.KeyKey).IsDisposed)).Take(MaxPrefetch)
                     candidates.Remove(source)
                 Next
 
@@ -667,8 +667,8 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
             ' Picks the first live cursor whose key part is absent, clean, or not disposed.
             ' GetPartEnumerator creates the key part on that cursor if it is missing.
             ' FirstOrDefault is lazy, so at most one part is created.
-            Dim keySources As IEnumerable(Of SourceCursor) = _Sources.Where(Function(Se) Not Se.IsDisposed AndAlso (Se(PartKey.KeyKey) OrElse (Se.HasEnumerator(PartKey.KeyKey) AndAlso Not Se.GetPartEnumerator(Of TKey)(PartKey.KeyKey).IsDisposed)))
-            Dim queue As KeyEnumerator = DirectCast(keySources.Select(Function(Se) Se.GetPartEnumerator(Of TKey)(PartKey.KeyKey)).FirstOrDefault(), KeyEnumerator)
+            Dim keySources As IEnumerable(Of SourceCursor) = _Sources.Where(Function(cursor) Not cursor.IsDisposed AndAlso (cursor(PartKey.KeyKey) OrElse (cursor.HasEnumerator(PartKey.KeyKey) AndAlso Not cursor.GetPartEnumerator(Of TKey)(PartKey.KeyKey).IsDisposed)))
+            Dim queue As KeyEnumerator = DirectCast(keySources.Select(Function(cursor) cursor.GetPartEnumerator(Of TKey)(PartKey.KeyKey)).FirstOrDefault(), KeyEnumerator)
             If queue IsNot Nothing Then
                 Return queue
             End If
@@ -707,7 +707,7 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
             End If
         End Sub
 
-        Protected Sub OnSourceDisposed(ByVal sender As Object, ByVal e As EnumeratorEventArgs)
+        Protected Sub OnPartCreated(ByVal sender As Object, ByVal e As EnumeratorEventArgs)
             ' This handler is raised each time a cursor creates a part. It records the key and
             ' takes the key off that cursor's pending set. It then waits for the part to leave
             ' None before dropping the cursor from the key's chain.
@@ -739,7 +739,7 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
                 If _ActiveSources Is Nothing Then
                     ' The query is created once but evaluated again on each use, so it reflects
                     ' the current list.
-                    _ActiveSources = _Sources.Where(Function(SourceEnumerator) Not SourceEnumerator.IsDisposed)
+                    _ActiveSources = _Sources.Where(Function(cursor) Not cursor.IsDisposed)
                 End If
                 Return _ActiveSources
             End Get
@@ -748,7 +748,7 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
         Protected ReadOnly Property ReversedActiveEnumerators() As IEnumerable(Of SourceCursor)
             Get
                 If _ReversedActiveSources Is Nothing Then
-                    _ReversedActiveSources = _ReversedSources.Where(Function(SourceEnumerator) Not SourceEnumerator.IsDisposed)
+                    _ReversedActiveSources = _ReversedSources.Where(Function(cursor) Not cursor.IsDisposed)
                 End If
                 Return _ReversedActiveSources
             End Get
@@ -930,14 +930,14 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
             _Tracker = tracker
         End Sub
 
-        Public Event SourceDisposed(ByVal sender As Object, ByVal e As EnumeratorEventArgs)
+        Public Event PartCreated(ByVal sender As Object, ByVal e As EnumeratorEventArgs)
 
-        Protected Overridable Sub OnSourceDisposed(ByVal e As EnumeratorEventArgs)
-            RaiseEvent SourceDisposed(Me, e)
+        Protected Overridable Sub OnPartCreated(ByVal e As EnumeratorEventArgs)
+            RaiseEvent PartCreated(Me, e)
         End Sub
 
-        Protected Sub NotifySourceDisposed(ByVal part As IPartEnumerator)
-            OnSourceDisposed(New EnumeratorEventArgs(part))
+        Protected Sub NotifyPartCreated(ByVal part As IPartEnumerator)
+            OnPartCreated(New EnumeratorEventArgs(part))
         End Sub
 
         Public Event StateChanged(ByVal sender As Object, ByVal e As StateChangeArgs)
@@ -995,7 +995,7 @@ Partial Friend Class TrackedLookup(Of TKey, TValue)
                 End If
                 _Parts(key) = part
                 AddHandler part.Changed, AddressOf HandleStateChange
-                NotifySourceDisposed(part)
+                NotifyPartCreated(part)
             End If
             Return part
         End Function
