@@ -92,7 +92,7 @@ Friend Class ComputedStateMap(Of TKey, TValue)
             If Me.keysCache Is Nothing Then
                 ' The Select over items.Keys is lazy and the Dictionary key collection is live, so
                 ' caching this wrapper once does not freeze the keys it projects.
-                Me.keysCache = New LazyKeyCollection(Of TKey)(Me.items.Keys.Select(Function(key) key.Value), New Func(Of TKey, Boolean)(AddressOf Me.ContainsKey), New Func(Of Integer)(AddressOf Me.a))
+                Me.keysCache = New LazyKeyCollection(Of TKey)(Me.items.Keys.Select(Function(key) key.Value), AddressOf Me.ContainsKey, AddressOf Me.GetCount)
             End If
             Return Me.keysCache
         End Get

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Lookup whose values are source values passed through selector and then resultFactory. Keys and
-''' counts come straight from afug.
+''' counts come straight from SourceLookup.
 ''' </summary>
 Friend Class ProjectedLookup(Of TKey, TItem, TItems As IEnumerable(Of TItem), TResult, TResults As IEnumerable(Of TResult))
     Inherits LookupCore(Of TKey, TItems, TResult, TResults)
@@ -27,32 +27,32 @@ Friend Class ProjectedLookup(Of TKey, TItem, TItems As IEnumerable(Of TItem), TR
 
     Public Overrides ReadOnly Property Count() As Integer
         Get
-            Return Me.afug.Count
+            Return Me.SourceLookup.Count
         End Get
     End Property
 
     Public Overrides Function ContainsKey(ByVal key As TKey) As Boolean
-        Return Me.afug.ContainsKey(key)
+        Return Me.SourceLookup.ContainsKey(key)
     End Function
 
     Default Protected Overrides ReadOnly Property RoItem(ByVal key As TKey) As TResults
         Get
-            ' A missing key behaves as afug's indexer does, since the lookup happens before any
-            ' projection.
-            Return Me.resultFactory.Invoke(Me.afug(key).Select(Me.selector))
+            ' A missing key behaves as SourceLookup's indexer does, since the lookup happens
+            ' before any projection.
+            Return Me.resultFactory.Invoke(Me.SourceLookup(key).Select(Me.selector))
         End Get
     End Property
 
     Public Overrides ReadOnly Property Keys() As ICollection(Of TKey)
         Get
-            Return Me.afug.Keys
+            Return Me.SourceLookup.Keys
         End Get
     End Property
 
     Public Overrides Function TryGetValue(ByVal key As TKey, ByRef value As TResults) As Boolean
         ' When the key is missing, value keeps whatever the caller passed in.
         Dim sourceItems As TItems = Nothing
-        If Me.afug.TryGetValue(key, sourceItems) Then
+        If Me.SourceLookup.TryGetValue(key, sourceItems) Then
             value = Me.resultFactory.Invoke(sourceItems.Select(Me.selector))
             Return True
         Else
