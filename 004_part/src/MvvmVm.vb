@@ -277,7 +277,7 @@ Friend NotInheritable Class SortedRowSource(Of TKey As Structure, TRow, TNodeKey
                              End If
                              Return value(node)
                          End Function
-            cw(New RowChangeArgs(Of TKey, TRow)(tree.Keys.Select(Function(key) tree(key)).Select(Function(node) New RowChange(Of TKey, TRow)(previousGetter(node), _rowGetter(node), Me, Nothing))))
+            RaiseRowsChanged(New RowChangeArgs(Of TKey, TRow)(tree.Keys.Select(Function(key) tree(key)).Select(Function(node) New RowChange(Of TKey, TRow)(previousGetter(node), _rowGetter(node), Me, Nothing))))
         End Set
     End Property
 
@@ -339,7 +339,7 @@ Friend NotInheritable Class SortedRowSource(Of TKey As Structure, TRow, TNodeKey
     Protected Overrides Sub Dispose(disposing As Boolean)
         If Not IsDisposed Then
             If disposing Then
-                RemoveHandler tree.j, AddressOf OnTreeNodeChanged
+                RemoveHandler tree.NodeChanged, AddressOf OnTreeNodeChanged
                 manipulator = Nothing
                 If _innerSource IsNot Nothing Then
                     ' The field is cleared before Dispose is called, so a re-entrant Dispose finds
@@ -357,22 +357,22 @@ Friend NotInheritable Class SortedRowSource(Of TKey As Structure, TRow, TNodeKey
         MyBase.AttachHandlers(sender, context)
         ' tree can be Nothing here, so the handler is attached only when it exists.
         If tree IsNot Nothing Then
-            AddHandler tree.j, AddressOf OnTreeNodeChanged
+            AddHandler tree.NodeChanged, AddressOf OnTreeNodeChanged
         End If
     End Sub
 
     Protected Overrides Sub DetachHandlers(sender As Object, context As ChangeContext)
         MyBase.DetachHandlers(sender, context)
         If tree IsNot Nothing Then
-            RemoveHandler tree.j, AddressOf OnTreeNodeChanged
+            RemoveHandler tree.NodeChanged, AddressOf OnTreeNodeChanged
         End If
     End Sub
 
     Protected Overrides Sub OnSuspendChanged(sender As Object, args As SuspendArgs)
-        If args.b Then
-            tree.ot()
+        If args.Suspended Then
+            tree.SuspendEvents()
         Else
-            tree.ou()
+            tree.ResumeEvents()
         End If
         MyBase.OnSuspendChanged(sender, args)
     End Sub
@@ -382,13 +382,13 @@ Friend NotInheritable Class SortedRowSource(Of TKey As Structure, TRow, TNodeKey
         ' resuming can queue further events.
         Do
             If tree.IsSuspended Then
-                tree.ou()
-                ' If the tree is still suspended right after ou, the state is inconsistent, so
-                ' this throws instead of looping forever.
+                tree.ResumeEvents()
+                ' If the tree is still suspended right after ResumeEvents, the state is
+                ' inconsistent, so this throws instead of looping forever.
                 If tree.IsSuspended Then
                     Throw New InvalidOperationException(Resources.a(299461))
                 End If
-                tree.ot()
+                tree.SuspendEvents()
             End If
             MyBase.OnEventsResumed(sender, e)
         Loop While tree.AnySuspendedEvent
@@ -397,14 +397,14 @@ Friend NotInheritable Class SortedRowSource(Of TKey As Structure, TRow, TNodeKey
     Private Sub AddOrUpdateRow(row As TRow)
         ' The node key comes from the row's primary key. The parent key comes from
         ' _parentKeyGetter.
-        tree.op(ToKey(DirectCast(RowManipulator, IRowLocator(Of TKey, TRow)).dc(row)), _parentKeyGetter(row), row)
+        tree.AddOrUpdate(ToKey(DirectCast(RowManipulator, IRowLocator(Of TKey, TRow)).GetPrimaryKey(row)), _parentKeyGetter(row), row)
     End Sub
 
     Private Sub OnTreeNodeChanged(sender As Object, args As NodeChangeArgs(Of TNodeKey, TNode))
-        cw(New RowChangeArgs(Of TKey, TRow)(_rowGetter(args.d), _rowGetter(args.e), Me, Nothing))
+        RaiseRowsChanged(New RowChangeArgs(Of TKey, TRow)(_rowGetter(args.OldNode), _rowGetter(args.NewNode), Me, Nothing))
     End Sub
 
-    Private Sub OnManipulatorChanged(sender As Object, args As EventArgs) Handles manipulator.e
+    Private Sub OnManipulatorChanged(sender As Object, args As EventArgs) Handles manipulator.RowGetterChanged
         ' Assigning RowGetter raises a change for every node, so listeners see every row
         ' re-projected.
         RowGetter = manipulator.RowGetter
